@@ -174,7 +174,7 @@ Public Class CwApiClient
     End Sub
 
     ' Lookup domain PK or name match from Domain list, returns PK from search (Name or PK) 
-    Private Function searchForDomainKeyOrPhrase(domainListDoc As Dictionary(Of String, JSONValue),
+    Friend Function searchForDomainKeyOrPhrase(domainListDoc As Dictionary(Of String, JSONValue),
                                                 pkOrPhrase As String) As String
         ' Rows are searched in order and the first row that matches wins; an empty list returns ""
         ' without checking the columns.
