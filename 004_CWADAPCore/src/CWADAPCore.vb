@@ -440,6 +440,7 @@ Public Class CWADAPCore
         ret_val.Add(New SimpleSettings.SimpleNode("EligFileReportPK", "place report pk here"))
         ret_val.Add(New SimpleSettings.SimpleNode("EligFileDumpSourceXML", "True"))
         ret_val.Add(New SimpleSettings.SimpleNode("EligFileDumpFinishedFile", "True"))
+        ret_val.Add(New SimpleSettings.SimpleNode("EligFileDumpMagellanDATFile", "True"))
 
         ret_val.Add(New SimpleSettings.SimpleNode("EligFileCol01", "ClientID"))
         ret_val.Add(New SimpleSettings.SimpleNode("EligFileCol02", "LastName"))
@@ -467,6 +468,7 @@ Public Class CWADAPCore
         ret_val.Add(New SimpleSettings.SimpleNode("CoPayCustomFieldBrandName", "cst_Brand_Name"))
         ret_val.Add(New SimpleSettings.SimpleNode("CoPayCustomFieldNDCCode", "cst_NDC_Code"))
         ret_val.Add(New SimpleSettings.SimpleNode("CoPayCustomFieldDrugQuantity", "cst_Drug_Quantity"))
+        ret_val.Add(New SimpleSettings.SimpleNode("CoPayCustomFieldPaymentSource", "cst_Payment_Source"))
 
         'httpProtocol, serverOrIP, prefix
         ret_val.Add(New SimpleSettings.SimpleNode("httpProtocol", "http"))
