@@ -84,7 +84,7 @@ Public Class Server
                 SyncLock mTables
                     reply("doc") = New JSONValue(Handle(p, ctx.Request.Url.AbsolutePath.EndsWith("/oauth_api")))
                 End SyncLock
-                If reply("doc").GetKnownObjectAsDictionary().ContainsKey("SessionToken") Then ctx.Response.AppendHeader("Set-Cookie", "XSRF-TOKEN=" & Guid.NewGuid().ToString("N") & "; Path=/")
+                If Cw6HttpClient.CwApi.Doc.RowValFromColName(reply("doc").GetKnownObjectAsDictionary(), "SessionToken").Found Then ctx.Response.AppendHeader("Set-Cookie", "XSRF-TOKEN=" & Guid.NewGuid().ToString("N") & "; Path=/")
             Catch ex As Exception
                 reply.Remove("doc")
                 reply("error") = New JSONValue(ex.Message)
@@ -147,8 +147,7 @@ Public Class Server
                 Rows("Clients").Add(c)
                 Return MakeDoc(c)
             Case "Client_Delete"
-                Rows("Clients").Remove(Need("Clients", "ClientPK", clientPK))
-                Return MakeDoc(New List(Of Dictionary(Of String, JSONValue)))
+                Return DeleteRow("Clients", "ClientPK", clientPK)
             Case "Client_Lab_History", "Client_Services", "Client_Screening_Lab_History", "Client_Screening_History", "Client_Medication_History",
                  "Client_Referral_List", "Client_Annual_Screening_History", "Client_Insurance_Assessment_History", "Client_Poverty_Level_History",
                  "Client_Annual_Custom_History", "Client_Annual_Review_Quarter_History"
@@ -167,8 +166,7 @@ Public Class Server
                 Rows("Client_Lab_History").Add(lab)
                 Return MakeDoc(lab)
             Case "Lab_Delete"
-                Rows("Client_Lab_History").Remove(Need("Client_Lab_History", "tst_pk", S(p, "PK")))
-                Return MakeDoc(New List(Of Dictionary(Of String, JSONValue)))
+                Return DeleteRow("Client_Lab_History", "tst_pk", S(p, "PK"))
             Case "Referral_Empty_Part1"
                 Return MakeDoc(New Dictionary(Of String, JSONValue) From {{"PK", New JSONValue(Guid.NewGuid().ToString())}})
             Case "Referral_Empty_Part2"
@@ -189,8 +187,7 @@ Public Class Server
             Case "Referral_Update"
                 Return UpdateRow("Client_Referral_List", "PK", DocRow(p))
             Case "Referral_Delete"
-                Rows("Client_Referral_List").Remove(Need("Client_Referral_List", "PK", S(p, "PK")))
-                Return MakeDoc(New List(Of Dictionary(Of String, JSONValue)))
+                Return DeleteRow("Client_Referral_List", "PK", S(p, "PK"))
             Case "CST_Client_Tab"
                 Dim c As Dictionary(Of String, JSONValue) = Need("Clients", "MapClientPK", S(p, "MapClientPK"))
                 Dim columnsKey As String = "CST_Client_Tab_" & S(p, "Tab")
@@ -217,8 +214,7 @@ Public Class Server
             Case "CST_Subform_Update"
                 Return UpdateRow("CST_Subform", "PK", DocRow(p))
             Case "CST_Subform_Delete"
-                Rows("CST_Subform").Remove(Need("CST_Subform", "PK", S(p, "PK")))
-                Return MakeDoc(New List(Of Dictionary(Of String, JSONValue)))
+                Return DeleteRow("CST_Subform", "PK", S(p, "PK"))
             Case "CST_Combo_Box_Values"
                 Return MakeDoc(Rows("ComboBoxValues").FindAll(Function(v) String.Equals(S(v, "RecordPK"), S(p, "RecordPK"), StringComparison.OrdinalIgnoreCase) AndAlso S(v, "LocationRFK") = S(p, "LocationRFK")))
             Case "CST_Combo_Box_Value_Empty"
@@ -361,6 +357,11 @@ Public Class Server
         If Find(table, key, S(row, key)) IsNot Nothing Then Throw New Exception(key & " " & S(row, key) & " exists")
         Rows(table).Add(row)
         Return MakeDoc(row)
+    End Function
+
+    Private Function DeleteRow(table As String, key As String, value As String) As Dictionary(Of String, JSONValue)
+        Rows(table).Remove(Need(table, key, value))
+        Return MakeDoc(New List(Of Dictionary(Of String, JSONValue)))
     End Function
 
     Private Function UpdateRow(table As String, key As String, row As Dictionary(Of String, JSONValue)) As Dictionary(Of String, JSONValue)
