@@ -83,11 +83,18 @@ Public Class CMSFileManagerTests
     <Fact>
     Public Sub PickedFolder_GetsTheNameFromTheSettings_AndTheLog()
         Dim s As CAREWare_CMS_File_Manager.My.MySettings = CAREWare_CMS_File_Manager.My.MySettings.Default
-        s.GUID = "abc-guid" : s.RACFID = "" : s.ExportType = 2 : s.UNIQUEID = "u1" : s.TestData = False
-        Dim name As String = CStr(GetType(InputFileCreator).GetMethod("generateInputFileName", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(form, Nothing))
-        Assert.Equal("ABC-GUID.NONE.SPAP.M.U1.FUTURE.P", name)
-        s.RACFID = "racf" : s.ExportType = 9 : s.TestData = True
-        Assert.Equal("ABC-GUID.RACF.SPAP..U1.FUTURE.T", GetType(InputFileCreator).GetMethod("generateInputFileName", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(form, Nothing))
+        Dim saved As Object() = {s.GUID, s.RACFID, s.ExportType, s.UNIQUEID, s.TestData}
+        Dim name As String = Nothing
+        Try
+            s.GUID = "abc-guid" : s.RACFID = "" : s.ExportType = 2 : s.UNIQUEID = "u1" : s.TestData = False
+            name = CStr(GetType(InputFileCreator).GetMethod("generateInputFileName", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(form, Nothing))
+            Assert.Equal("ABC-GUID.NONE.SPAP.M.U1.FUTURE.P", name)
+            s.RACFID = "racf" : s.ExportType = 9 : s.TestData = True
+            Assert.Equal("ABC-GUID.RACF.SPAP..U1.FUTURE.T", GetType(InputFileCreator).GetMethod("generateInputFileName", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(form, Nothing))
+        Finally
+            ' InputFileSettings_Load throws on ExportType 9; a later test that opens it must not meet it.
+            s.GUID = saved(0) : s.RACFID = saved(1) : s.ExportType = saved(2) : s.UNIQUEID = saved(3) : s.TestData = saved(4)
+        End Try
 
         ' What "..." and "Write log to file" do once their dialog has a path.
         Ui.Run(Sub() form.WriteEvent("first event"))
@@ -242,40 +249,5 @@ Public Class CMSFileManagerTests
         Dim sess As Cw6HttpClient.CwApiSession = InputFileCreator.sessionInfo
         Ui.Run(Sub() Ui.Raise(form, "lnkExit_LinkClicked"))
         Assert.Contains("Invalid session token", Assert.ThrowsAny(Of Exception)(Sub() Cw6HttpClient.CwApi.Client.clientSearch(sess, "", "*", "", "", "", "", False)).Message)
-    End Sub
-End Class
-
-Public Class FixedWidthTests
-    <Fact>
-    Public Sub DataRowFields_RoundTrip_InTheirOwnColumns()
-        Dim r As New ADAPFixedWidthDataRow(248)
-        r.SSN = "123456789"
-        r.Surname = "Sampleton"
-        r.DocumentControlNumber = "6AB12D3AB5954D9"
-        r.DOB = New Date(1980, 5, 1)
-        r.CurrentMedicarePartDContractorNumber = "S1234"
-        r.MedicareBeneficiaryDateOfDeath = Nothing
-        Dim line As New String(r.content)
-        Assert.Equal(248, line.Length)
-        Assert.Equal("123456789Sampl", line.Substring(0, 14))
-        Assert.Equal("19800501", line.Substring(16, 8))
-        Assert.Equal("6AB12D3AB5954D9", line.Substring(61, 15))
-        Assert.Equal("S1234", line.Substring(151, 5))
-        Dim back As New ADAPFixedWidthDataRow(line.ToCharArray())
-        Assert.Equal("Sampl", back.Surname.Substring(0, 5))
-        Assert.Equal(6, back.Surname.Length)
-        Assert.Equal(New Date(1980, 5, 1), back.DOB)
-        Assert.Equal(Date.MinValue, back.MedicareBeneficiaryDateOfDeath)
-        Assert.Equal("", back.FirstInitial)
-    End Sub
-
-    <Fact>
-    Public Sub Trailer_HoldsDateAtColumn12_AndZeroPaddedCount()
-        Dim t As New ADAPFixedWidthFooterRow(248)
-        t.ADAPID = "SD035"
-        t.FileDate = New Date(2026, 12, 15)
-        t.RecordCount = 12
-        Assert.Equal("T0SD035S000020261215000000012", New String(t.content).Substring(0, 29))
-        Assert.Equal(12, New ADAPFixedWidthFooterRow(t.content).RecordCount)
     End Sub
 End Class

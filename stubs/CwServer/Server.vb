@@ -141,7 +141,9 @@ Public Class Server
                     c(f) = New JSONValue(S(p, f))
                 Next
                 c("MapClientPK") = New JSONValue(Guid.NewGuid().ToString())
-                c("clientID") = New JSONValue("CW" & (Rows("Clients").Count + 1).ToString("00000"))
+                ' One more than the highest number in use, so a delete never frees an ID for reuse.
+                Dim highest As Integer = Rows("Clients").Select(Function(x) CInt("0" & New String(S(x, "clientID").Where(AddressOf Char.IsDigit).ToArray()))).DefaultIfEmpty(0).Max()
+                c("clientID") = New JSONValue("CW" & (highest + 1).ToString("00000"))
                 c("gender") = labels(S(p, "genderKey"))
                 c("dob") = New JSONValue(Date.Parse(S(p, "dob"), CultureInfo.InvariantCulture))
                 Rows("Clients").Add(c)
