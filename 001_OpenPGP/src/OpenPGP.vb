@@ -150,7 +150,7 @@ Public Class OpenPGP
 
     Public Shared Sub MakePublicPrivateRSAFile(pPrivateFile As String, pPublicFile As String, password As String, identity As String)
         Dim kpg As IAsymmetricCipherKeyPairGenerator = GeneratorUtilities.GetKeyPairGenerator("RSA")
-        kpg.Init(New RsaKeyGenerationParameters(Org.BouncyCastle.Math.BigInteger.ValueOf(10001), New SecureRandom(), 1024, 25))
+        kpg.Init(New RsaKeyGenerationParameters(Org.BouncyCastle.Math.BigInteger.ValueOf(&H10001), New SecureRandom(), 2048, 25))
         Dim key As AsymmetricCipherKeyPair = kpg.GenerateKeyPair()
 
         If System.IO.File.Exists(pPrivateFile) Then System.IO.File.Delete(pPrivateFile)
@@ -167,7 +167,7 @@ Public Class OpenPGP
 
     Public Shared Function MakeStringifiedRSAPair(password As String, identity As String) As StringifiedRSAPair
         Dim kpg As IAsymmetricCipherKeyPairGenerator = GeneratorUtilities.GetKeyPairGenerator("RSA")
-        kpg.Init(New RsaKeyGenerationParameters(Org.BouncyCastle.Math.BigInteger.ValueOf(10001), New SecureRandom(), 1024, 25))
+        kpg.Init(New RsaKeyGenerationParameters(Org.BouncyCastle.Math.BigInteger.ValueOf(&H10001), New SecureRandom(), 2048, 25))
         Dim key As AsymmetricCipherKeyPair = kpg.GenerateKeyPair()
 
         Dim pubOut As New MemoryStream
@@ -183,9 +183,9 @@ Public Class OpenPGP
     End Function
 
     Public Shared Sub Sign(pInputFile As String, pPrivateBase64RSA As String, password As String)
-        Dim fos As Stream = File.Create(pInputFile & ".pgp")
-        SignFile(pInputFile, B64ToStream(pPrivateBase64RSA), fos, password.ToCharArray(), False, True)
-        fos.Close()
+        Using fos As Stream = File.Create(pInputFile & ".pgp")
+            SignFile(pInputFile, B64ToStream(pPrivateBase64RSA), fos, password.ToCharArray(), False, True)
+        End Using
     End Sub
 
     Public Shared Sub Verify(pInputFile As String, pPrivateBase64RSA As String)
@@ -269,7 +269,7 @@ Public Class OpenPGP
 
         key = pgpRing.GetPublicKey(ops.KeyId)
 
-        Dim fos As Stream = File.Create(Path.GetFileName(p2.FileName))
+        Dim fos As New MemoryStream
 
         ops.InitVerify(key)
 
@@ -289,9 +289,11 @@ Public Class OpenPGP
         Dim firstSig As PgpSignature = p3(0)
 
         If ops.Verify(firstSig) Then
+            File.WriteAllBytes(Path.GetFileName(p2.FileName), fos.ToArray())
             System.Console.Out.WriteLine("signature verified.")
         Else
             System.Console.Out.WriteLine("signature verification failed.")
+            Throw New PgpException("signature verification failed.")
         End If
     End Sub
 
@@ -364,8 +366,9 @@ Public Class OpenPGP
     End Sub
 
     Private Shared Function ReadPublicKey(fileName As String) As PgpPublicKey
-        Dim keyIn As Stream = File.OpenRead(fileName)
-        Return ReadPublicKey(keyIn)
+        Using keyIn As Stream = File.OpenRead(fileName)
+            Return ReadPublicKey(keyIn)
+        End Using
     End Function
 
     Private Shared Function ReadPublicKey(input As Stream) As PgpPublicKey
@@ -415,16 +418,15 @@ Public Class OpenPGP
     End Sub
 
     Public Shared Sub DecryptFileWithPrivateKeyFile(inputFileName As String, outputFileName As String, privKeyFile As String, password As Char())
-        Dim fin As Stream = File.OpenRead(inputFileName)
-        Dim keyIn As Stream = File.OpenRead(privKeyFile)
-
-        DecryptFile(fin, keyIn, password, outputFileName)
+        Using fin As Stream = File.OpenRead(inputFileName), keyIn As Stream = File.OpenRead(privKeyFile)
+            DecryptFile(fin, keyIn, password, outputFileName)
+        End Using
     End Sub
 
     Public Shared Sub DecryptFile(inputFileName As String, outputFileName As String, privKeyAsBase64 As String, password As Char())
-        Dim fin As Stream = File.OpenRead(inputFileName)
-
-        DecryptFile(fin, B64ToStream(privKeyAsBase64), password, outputFileName)
+        Using fin As Stream = File.OpenRead(inputFileName)
+            DecryptFile(fin, B64ToStream(privKeyAsBase64), password, outputFileName)
+        End Using
     End Sub
 
     Private Shared Sub DecryptFile(inputStream As Stream, keyIn As Stream, passwd As Char(), defaultFileName As String)
@@ -492,7 +494,8 @@ Public Class OpenPGP
 
             If pbe.IsIntegrityProtected() Then
                 If Not pbe.Verify() Then
-                    System.Console.Error.WriteLine("message failed integrity check")
+                    File.Delete(defaultFileName)
+                    Throw New PgpException("message failed integrity check")
                 Else
                     System.Console.Error.WriteLine("message integrity check passed")
                 End If
