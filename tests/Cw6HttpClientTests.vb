@@ -22,6 +22,8 @@ Public Class Cw6HttpClientTests
         Assert.Equal("DEMOUSER", sess.User)
         Assert.Equal("Central Administrative Domain", sess.DomainName)
         Assert.False(String.IsNullOrEmpty(sess.SessionToken))
+        ' The login's cookie is base64 with its "==" padding.
+        Assert.Equal(24, sess.cookieJar.GetCookies(New Uri(sess.ApiUrl()))("XSRF-TOKEN").Value.Length)
 
         ' A phrase of the provider's name picks it, with the user's two-factor code.
         Dim adap As CwApiSession = standIn.NewSession()

@@ -112,6 +112,7 @@ Public Class CwApiClient
             handler.UseCookies = True
             handler.CookieContainer = sess.cookieJar
             handler.UseDefaultCredentials = True
+            sess.Cln.Dispose()
             sess.Cln = New HttpClient(handler)
             sess.cookiesNeedReset = False
         End If
@@ -143,9 +144,9 @@ Public Class CwApiClient
                 ' Path=/careware; HttpOnly" gives name "SID", value "abc".
                 Dim values As String() = cookie.Split(New Char() {";"})
                 Dim value As String = values.FirstOrDefault
-                ' The name is the text before the first "=" and the value the text up to the next
-                ' "="; a pair with no "=" throws.
-                Dim c As Cookie = New Cookie(value.Split(New Char() {"="})(0), value.Split(New Char() {"="})(1), "/")
+                ' The name is the text before the first "=" and the value all the text after it,
+                ' "=" signs included; a pair with no "=" throws.
+                Dim c As Cookie = New Cookie(value.Split(New Char() {"="}, 2)(0), value.Split(New Char() {"="}, 2)(1), "/")
                 If sess.cookieJar.Count = 0 Then
                     sess.cookieJar.Add(New Uri(sess.ApiUrl), c)
                     sess.cookiesNeedReset = True

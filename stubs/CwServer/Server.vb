@@ -84,7 +84,7 @@ Public Class Server
                 SyncLock mTables
                     reply("doc") = New JSONValue(Handle(p, ctx.Request.Url.AbsolutePath.EndsWith("/oauth_api")))
                 End SyncLock
-                If Cw6HttpClient.CwApi.Doc.RowValFromColName(reply("doc").GetKnownObjectAsDictionary(), "SessionToken").Found Then ctx.Response.AppendHeader("Set-Cookie", "XSRF-TOKEN=" & Guid.NewGuid().ToString("N") & "; Path=/")
+                If Cw6HttpClient.CwApi.Doc.RowValFromColName(reply("doc").GetKnownObjectAsDictionary(), "SessionToken").Found Then ctx.Response.AppendHeader("Set-Cookie", "XSRF-TOKEN=" & Convert.ToBase64String(Guid.NewGuid().ToByteArray()) & "; Path=/")
             Catch ex As Exception
                 reply.Remove("doc")
                 reply("error") = New JSONValue(ex.Message)
