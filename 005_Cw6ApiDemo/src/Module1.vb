@@ -401,7 +401,7 @@ Module Module1
             Dim annualReviewRow1 As Integer = rnd.Next(0, annualReviewDoc("Rows").GetKnownArrayAsList.Count)
 
             Dim colList As List(Of ezjson.JSONValue) = annualReviewDoc("Columns").GetKnownArrayAsList
-            info += "Annual Custom information" & vbCrLf
+            info += "Annual Review Quarter 1 information" & vbCrLf
 
             For Each col As ezjson.JSONValue In colList
                 Dim colDict As Dictionary(Of String, ezjson.JSONValue) = col.GetKnownObjectAsDictionary
@@ -519,7 +519,7 @@ Module Module1
     End Function
 
     Public Sub AddLabsForExistingClients(ByVal sess As CwApiSession)
-        ' 500,000 labs is the target; the batch loop below runs one batch past it.
+        ' 500,000 labs is the target: 50,000 batches of ten.
         Dim maxLabs As Integer = CInt(5E5)
         Dim rnd As Random = New Random
 
@@ -528,9 +528,9 @@ Module Module1
         ' One Try wraps the whole loop, so the first failing addLab ends every remaining batch,
         ' and the exception is dropped, so the method still returns normally.
         Try
-            ' maxLabs / 10 is a Double (50000.0), and the bounds are inclusive, so this runs
-            ' 50,001 batches, which is 500,010 labs in total.
-            For j As Integer = 0 To maxLabs / 10
+            ' maxLabs / 10 is a Double (50000.0), and the bounds are inclusive, so the upper bound
+            ' is one less: 50,000 batches, which is 500,000 labs in total.
+            For j As Integer = 0 To maxLabs / 10 - 1
                 ' Random.Next(0, 0) returns 0, so an empty search still asks for row 0; this needs
                 ' the search to return at least one client.
                 Dim row As Integer = rnd.Next(0, clients("Rows").GetKnownArrayAsList.Count)
@@ -544,7 +544,7 @@ Module Module1
                     CwApi.Lab.addLab(sess, clientId, RandomDate(rnd), assayId, "=", num, "Viral Load added", "")
 
                     Console.WriteLine("Viral Load added for client: " & clientId)
-                    ' Waits 100 ms after each lab, so a full run takes at least 50,001 seconds
+                    ' Waits 100 ms after each lab, so a full run takes at least 50,000 seconds
                     ' even when every call returns at once.
                     Thread.Sleep(100)
                 Next
@@ -592,9 +592,9 @@ Module Module1
         Dim day As Integer = dice.Next(1, 29)
         Dim year As Integer = dice.Next(1990, 2020)
         Dim dob As String = CStr(month) & "-" & CStr(day) & "-" & CStr(year)
-        ' Date.Parse uses the current culture, so this month-first string such as "3-14-2005"
-        ' assumes a month-first culture; under day-first rules a day above 12 would not parse.
-        Return Date.Parse(dob)
+        ' The invariant culture reads this month-first string such as "3-14-2005" whatever the
+        ' current culture is.
+        Return Date.Parse(dob, Globalization.CultureInfo.InvariantCulture)
     End Function
 
     ''' <summary>
