@@ -98,7 +98,7 @@ Public Class CMSFileManagerTests
 
         ' What "..." and "Write log to file" do once their dialog has a path.
         Ui.Run(Sub() form.WriteEvent("first event"))
-        Dim log As String = Path.Combine(TestDirs.Make("log"), name)
+        Dim log As String = Path.Combine(TestDirs.Make("log"), name & ".log")
         GetType(InputFileCreator).GetMethod("saveLogToFile", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(form, {log})
         Assert.EndsWith("first event" & vbCrLf, File.ReadAllText(log))
     End Sub
@@ -135,8 +135,9 @@ Public Class CMSFileManagerTests
     End Sub
 
     <Fact>
-    Public Sub CreateFile_LogsAnSsnThatDoesNotParse_AndStillWritesTheRow()
+    Public Sub CreateFile_LogsAnSsnThatDoesNotParse_AndStillWritesTheRow_AsWithNoFirstName()
         standIn.Server.Table("Clients")(0)("middleName") = New ezjson.JSONValue("12AB")
+        standIn.Server.Table("Clients")(0)("firstName") = New ezjson.JSONValue("")
         Connect()
         Dim target As String = Path.Combine(TestDirs.Make("cms"), "input.txt")
         Ui.Run(Sub()
@@ -148,6 +149,7 @@ Public Class CMSFileManagerTests
         Dim doc As New ADAPFixedWidthDocument()
         doc.LoadFromFile(target)
         Assert.Equal("", doc.contentRows(0).SSN)
+        Assert.Equal("", doc.contentRows(0).FirstInitial.Trim())
         Assert.Equal(2, doc.FooterRow.RecordCount)
     End Sub
 
@@ -173,6 +175,8 @@ Public Class CMSFileManagerTests
         doc.addContentRow(ResponseRow("000000000000000", "S1234", "51"))
         doc.FooterRow.RecordCount = 3
         doc.SaveToFile(file)
+        ' Both clients in the list have the same middle name, its first column.
+        standIn.Server.Table("Clients")(1)("middleName") = standIn.Server.Table("Clients")(0)("middleName")
 
         Connect()
         Ui.Run(Sub()

@@ -7,7 +7,8 @@ Public Class ADAPFixedWidthDocument
 
     End Sub
     ''' <summary>
-    ''' HeaderRow and FooterRow must both be set before saving, or writing their content throws.
+    ''' HeaderRow and FooterRow must both be set before saving, or writing their content throws;
+    ''' the file is closed either way.
     ''' </summary>
     Public Sub SaveToFile(ByVal filePath As String)
 
@@ -18,23 +19,24 @@ Public Class ADAPFixedWidthDocument
         Dim outputStream As System.IO.Stream = New System.IO.FileStream(filePath, IO.FileMode.OpenOrCreate)
         ' Encoding.Default is the machine's ANSI code page, not UTF-8, so no byte-order mark is
         ' written.
-        Dim outputWriter As IO.StreamWriter = New IO.StreamWriter(outputStream, System.Text.Encoding.Default)
+        Using outputWriter As IO.StreamWriter = New IO.StreamWriter(outputStream, System.Text.Encoding.Default)
 
-        outputWriter.Write(mHeaderRow.content)
-        outputWriter.Write(vbCrLf)
-
-        For Each pContentRow As ADAPFixedWidthDataRow In contentRows
-            outputWriter.Write(pContentRow.content)
+            outputWriter.Write(mHeaderRow.content)
             outputWriter.Write(vbCrLf)
-        Next
 
-        ' The trailer gets no CRLF, so the file ends without a line break.
-        outputWriter.Write(mFooterRow.content)
+            For Each pContentRow As ADAPFixedWidthDataRow In contentRows
+                outputWriter.Write(pContentRow.content)
+                outputWriter.Write(vbCrLf)
+            Next
 
-        outputStream.Flush()
-        outputWriter.Flush()
-        outputWriter.Close()
-        outputStream.Close()
+            ' The trailer gets no CRLF, so the file ends without a line break.
+            outputWriter.Write(mFooterRow.content)
+
+            outputStream.Flush()
+            outputWriter.Flush()
+            outputWriter.Close()
+            outputStream.Close()
+        End Using
 
     End Sub
     Public Sub LoadFromFile(ByVal filePath As String)

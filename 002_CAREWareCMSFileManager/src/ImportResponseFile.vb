@@ -29,6 +29,7 @@ Public Class ImportResponseFile
     Private Sub cmdImportFile_Click(sender As Object, e As EventArgs) Handles cmdImportFile.Click
         Dim debugIndicator As Integer = 0
 
+        code01Count = 0 : codeSPCount = 0 : code51Count = 0
         Try
             Dim responseFile As New ADAPFixedWidthDocument
             responseFile.LoadFromFile(txtCWFile.Text)
@@ -116,8 +117,7 @@ Public Class ImportResponseFile
         'Column header: Rx Disposition
         Cw6HttpClient.CwApi.Doc.SetRowValForColumn(subformDoc, New ezjson.JSONValue(row.RxCurrentDispositionCode), "Rx Disposition", 0)
 
-        ' These totals are never reset, so a second import in the same control adds to the counts
-        ' from the first.
+        ' These totals are reset when an import starts, so each import reports its own counts.
         If row.RxCurrentDispositionCode = "01" Then
             code01Count += 1
         ElseIf row.RxCurrentDispositionCode = "SP" Then
@@ -195,7 +195,7 @@ Public Class ImportResponseFile
         End If
     End Sub
 
-    'make a dictionary mapping the first column of the client list report to the primary key of the client in the database
+    'make a dictionary of the primary keys of the clients in the client list report, keyed by the key itself
     Public Sub loadClientList()
         ' The report has to exist before its CSV is requested under the same PK.
         makeBasicReportIfNecessary()
@@ -215,10 +215,10 @@ Public Class ImportResponseFile
                 Do While Not iFileReader.EndOfData
 
                     columns = iFileReader.ReadFields()
-                    ' Column 0 is the key and column 1 is the client PK, following the
-                    ' select-field order in makeBasicReportIfNecessary. A repeated key keeps the
-                    ' last PK read.
-                    mClients(columns(0).ToString) = columns(1).ToString
+                    ' Column 1 is the client PK, following the select-field order in
+                    ' makeBasicReportIfNecessary. It is the key too, so clients who share a
+                    ' middle name (column 0) each keep their entry.
+                    mClients(columns(1).ToString) = columns(1).ToString
 
                 Loop
 

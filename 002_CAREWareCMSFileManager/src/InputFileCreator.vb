@@ -116,9 +116,8 @@ Public Class InputFileCreator : Inherits ScreenGrabForm
                             SubscriberRecord.Surname = lname.ToString()
                         End If
                     End If
-                    ' An empty first name throws here. That ends the whole run in the Catch, and
-                    ' no file is saved.
-                    SubscriberRecord.FirstInitial = fname.ToString().Substring(0, 1)
+                    ' An empty first name leaves the initial unset.
+                    If fname <> "" Then SubscriberRecord.FirstInitial = fname.ToString().Substring(0, 1)
                     If dob IsNot DBNull.Value AndAlso dob <> "" Then
                         SubscriberRecord.DOB = dob
                     End If
@@ -357,9 +356,9 @@ Public Class InputFileCreator : Inherits ScreenGrabForm
         Dim fs As New FolderBrowserDialog
         If fs.ShowDialog() = Windows.Forms.DialogResult.OK Then
             ' The name is built from the settings at the moment the folder is picked. Changing
-            ' settings afterwards does not update it.
+            ' settings afterwards does not update it. The log goes beside it as name.log.
             txtCWFile.Text = Path.Combine(fs.SelectedPath, generateInputFileName())
-            Me.saveLogToFile(Path.Combine(fs.SelectedPath, generateInputFileName()))
+            Me.saveLogToFile(Path.Combine(fs.SelectedPath, generateInputFileName() & ".log"))
         End If
     End Sub
 
