@@ -73,6 +73,8 @@ Public Class CWADAPCoreTests
         PGP.MakePublicPrivateRSAFile(magellanPrivate, Path.Combine(Base, "magellan_public.asc"), "mpw", "magellan")
         SimpleSettings.SettingsManager.Instance.GetSettings("Data").SetValue("LastEligibilityExport", "1/1/2014")
         GetType(CWADAPCore.CWADAPCore).GetField("mLastFileCheck", Flags).SetValue(Core(), Date.MinValue)
+        ' Encryption keeps the plain file all the same, for the finished-file copy.
+        Settings().SetValue("EligFileDumpMagellanDATFile", "False")
 
         Run(GetType(CWADAPCore.CWADAPCore), Core(), "EligibilityFileCheck")
 
@@ -118,8 +120,13 @@ Public Class CWADAPCoreTests
         File.WriteAllLines(Path.Combine(data, batch & ".DAT"), {
             ClaimLine("JS0001", "01", "00001111111", "20251201", "0000050000", "00011000", "F1", "B1", "N", "030", "00001000"),
             ClaimLine("JD0002", "02", "00002222222", "20251202", "0000030000", "00003000", "F1", "B1", "N", "030", "00000000")})
+        ' Short names are filed too (an extract into a folder of its whole name), not lost.
+        For Each shortName As String In {"ADAP_clmxtrct_1.DAT", "x.DAT", "a_Accounting.txt"}
+            File.WriteAllText(Path.Combine(data, shortName), "")
+        Next
         Dim pdiTool As Type = GetType(PDITool)
         Run(pdiTool, Nothing, "MoveAndProcessDataFiles")
+        Assert.True(File.Exists(Path.Combine(claims, "ADAP_CLMXTRCT_1.DAT", "ADAP_clmxtrct_1.DAT")))
         ' The upload of the sheet and the notice is the Windows-only step that fails here.
         Assert.ThrowsAny(Of Exception)(Sub() Run(pdiTool, Nothing, "CycleThroughClaims"))
         Dim root As String = Path.Combine(claims, batch, batch)
@@ -148,6 +155,15 @@ Public Class CWADAPCoreTests
         Run(pdiTool, Nothing, "MoveAndProcessDataFiles")
         Assert.ThrowsAny(Of Exception)(Sub() Run(pdiTool, Nothing, "CycleThroughClaims"))
         Assert.True(File.Exists(Path.Combine(claims, batch2, batch2 & "_PDI_Error.txt")))
+
+        ' The next run, with an old zip of that batch in PDI_Directory, sends it.
+        Settings().SetValue("PDI_Directory", pdi)
+        File.WriteAllText(Path.Combine(pdi, batch2 & "_PDI.zip"), "old")
+        Run(pdiTool, Nothing, "CycleThroughClaims")
+        Assert.True(File.Exists(Path.Combine(claims, batch2, batch2 & "_PDI_Success.txt")))
+        Using zip As ZipArchive = ZipFile.OpenRead(Path.Combine(pdi, batch2 & "_PDI.zip"))
+            Assert.NotNull(zip.GetEntry("exp_client.csv"))
+        End Using
     End Sub
 
     Private Shared Function EligibilityTable(ParamArray rows As String()()) As DataSet
@@ -180,14 +196,18 @@ Public Class CWADAPCoreTests
     End Sub
 
     <Fact>
-    Public Sub MagellanClaimsFile_PairsReversals_KeepsOneDuplicate_AndTotalsAccounts()
+    Public Sub MagellanClaimsFile_PairsEachReversalWithItsOwnFill_KeepsOneDuplicate_AndTotalsAccounts()
         Dim f As String = Path.Combine(TestDirs.Make("mag"), "claims.dat")
         IO.File.WriteAllLines(f, {
             ClaimLine("A1", "01", "N1", "20250101", "0000010000", "00001000", "F1", "B1", "N", "010", "00000000"),
             ClaimLine("A1", "01", "N1", "20250101", "0000010000", "-0001000", "F1", "B1", "N", "010", "00000000"),
             ClaimLine("B2", "02", "N2", "20250102", "0000010000", "00000500", "F2", "B1", "Y", "010", "00000000"),
             ClaimLine("B2", "02", "N2", "20250102", "0000010000", "00000500", "F2", "B1", "Y", "010", "00000000"),
-            ClaimLine("B2", "02", "N3", "20250103", "0000010000", "00000700", "F2", "B2", "Y", "010", "00000000")})
+            ClaimLine("B2", "02", "N3", "20250103", "0000010000", "00000700", "F2", "B2", "Y", "010", "00000000"),
+            ClaimLine("C3", "01", "N1", "20250104", "0000010000", "00001000", "F1", "B1", "N", "010", "00000000"),
+            ClaimLine("C3", "01", "N1", "20250104", "0000010000", "00001000", "F1", "B1", "N", "010", "00000000"),
+            ClaimLine("C3", "01", "N1", "20250104", "0000010000", "-0001000", "F1", "B1", "N", "010", "00000000"),
+            ClaimLine("C3", "01", "N1", "20250104", "0000010000", "-0001000", "F1", "B1", "N", "010", "00000000")})
         Dim m As New MagellanClaimsFile(f)
         Assert.Equal({"B2"}, m.UniqueClientIDs())
         Assert.Equal({4, 5}, m.RowsForClientID("B2").Select(Function(r) r.LineNumber))

@@ -135,9 +135,10 @@ Public Class CWADAPCore
 
                         Debug("Encrypting: " + filename)
                         ' The plain file is removed right after encryption unless
-                        ' EligFileDumpMagellanDATFile is "True".
+                        ' EligFileDumpMagellanDATFile is "True" or EligFileDumpFinishedFile still
+                        ' copies it below.
                         EncryptOutgoingFile(filename, filename & ".PGP",
-                                            PGP_magellan_public_key_file_name, Settings.GetValue("EligFileDumpMagellanDATFile") <> "True")
+                                            PGP_magellan_public_key_file_name, Settings.GetValue("EligFileDumpMagellanDATFile") <> "True" AndAlso Settings.GetValue("EligFileDumpFinishedFile") <> "True")
 
                         If Not File.Exists(filename & ".PGP") Then Throw New Exception(filename & ".PGP is missing.")
                         Debug(filename & ".PGP exists")
@@ -178,7 +179,7 @@ Public Class CWADAPCore
                         PDITool.WriteText(filename, Combine(data_dir, "eligibility.bat"))
                         Debug("eligibility.bat", filename)
                         Dim info As ProcessStartInfo = New ProcessStartInfo(Combine(data_dir, "eligibility.bat"))
-                        info.RedirectStandardError = True
+                        info.RedirectStandardError = False
                         info.RedirectStandardOutput = True
                         info.CreateNoWindow = False
                         info.WindowStyle = ProcessWindowStyle.Hidden
@@ -193,6 +194,7 @@ Public Class CWADAPCore
                         PDITool.WriteText(s, Combine(data_dir, "elig_mi_output.txt"))
                         Debug("elig_mi_output.txt", s)
                         p.WaitForExit()
+                        p.Close()
                         ' Pauses five seconds after the transfer before the update report is
                         ' fetched.
                         Thread.Sleep(5000)

@@ -115,7 +115,7 @@ Public Class MagellanClaimsFile
         Public Function RowIDsToDelete() As List(Of Integer)
             Dim rv As New List(Of Integer)
             For Each mr As MagellanRow In Reversals()
-                Dim addend As MagellanRow = FindPairedRec(mr)
+                Dim addend As MagellanRow = FindPairedRec(mr, rv)
                 If Not addend Is Nothing Then
                     rv.Add(mr.LineNumber)
                     rv.Add(addend.LineNumber)
@@ -160,9 +160,12 @@ Public Class MagellanClaimsFile
             Next
             Return rv
         End Function
-        Private Function FindPairedRec(pReversal As MagellanRow) As MagellanRow
+        ''' <summary>
+        ''' A fill already paired with an earlier reversal (its line number in pPaired) is passed over.
+        ''' </summary>
+        Private Function FindPairedRec(pReversal As MagellanRow, pPaired As List(Of Integer)) As MagellanRow
             For Each fill As MagellanRow In DupeRows
-                If fill.QUANTITY_WITH_SIGN_ADJUSTMENT > 0 Then
+                If fill.QUANTITY_WITH_SIGN_ADJUSTMENT > 0 AndAlso Not pPaired.Contains(fill.LineNumber) Then
                     ' Comparing rounded absolute values lets a -10.00 reversal match a 10.00 fill.
                     If fill.ADAP_PAID_AMOUNT_ABS = pReversal.ADAP_PAID_AMOUNT_ABS Then
                         Return fill

@@ -61,7 +61,7 @@ Public Class PDITool
         moveitText &= "cd " & exeDir & vbCrLf
         WriteText(moveitText, Path.Combine(ftpDir, "moveit.bat"))
         Dim ps As New ProcessStartInfo(Path.Combine(ftpDir, "moveit.bat"))
-        ps.RedirectStandardError = True
+        ps.RedirectStandardError = False
         ps.RedirectStandardOutput = True
         ps.CreateNoWindow = False
         ps.WindowStyle = ProcessWindowStyle.Hidden
@@ -76,6 +76,7 @@ Public Class PDITool
         WriteText(fileList, Path.Combine(ftpDir, "claims_mi_output.txt"))
         pro.WaitForExit()
         SimpleLog.Instance.LogEvent("Upload Completed: " & pro.ExitCode)
+        pro.Close()
 
     End Sub
 
@@ -108,7 +109,7 @@ Public Class PDITool
         Next
         ' ftp\data is emptied before mget so MoveAndProcessDataFiles sees only this run's files.
         Dim ps As New ProcessStartInfo(Path.Combine(ftpDir, "moveit.bat"))
-        ps.RedirectStandardError = True
+        ps.RedirectStandardError = False
         ps.RedirectStandardOutput = True
         ps.CreateNoWindow = False
         ps.WindowStyle = ProcessWindowStyle.Hidden
@@ -119,6 +120,7 @@ Public Class PDITool
         WriteText(fileList, Path.Combine(ftpDir, "claims_mi_output.txt"))
         pro.WaitForExit()
         SimpleLog.Instance.LogEvent("Download Process Completed: " & pro.ExitCode)
+        pro.Close()
     End Sub
 
     Private Shared Function Settings() As SimpleSettings.SimpleSettings
@@ -150,9 +152,8 @@ Public Class PDITool
         Dim claimsDir As String
         For Each dataFile In Directory.GetFiles(dataDir)
             If dataFile.ToUpper.IndexOf(".DAT") <> -1 Then
-                ' Substring(0, 14) throws for a .DAT file whose name is shorter than the prefix.
-                ' The exception ends the whole run.
-                If Path.GetFileName(dataFile).Substring(0, "ADAP_clmxtrct_".Length).ToUpper = "ADAP_clmxtrct_".ToUpper Then
+                ' A .DAT file whose name is shorter than the prefix is simply not an extract.
+                If Path.GetFileName(dataFile).ToUpper.StartsWith("ADAP_clmxtrct_".ToUpper) Then
                     claimsDir = MakeClaimsDirIfNecessary(dataFile)
                     ' A redelivered extract resets its batch. The accounting, success and error
                     ' files are removed, so the batch is processed again from the start.
@@ -191,15 +192,15 @@ Public Class PDITool
             Try
                 SimpleLog.Instance.LogEvent("Starting PDI Stuff")
                 SimpleLog.Instance.LogEvent("file_root: " & fileRoot)
-                If File.Exists(Path.Combine(Settings().GetValue("PDI_Directory"), Path.GetFileName(pdiFile))) Then
-                    File.Delete(Path.Combine(Settings().GetValue("PDI_Directory"), Path.GetFileName(pdiFile)))
+                If File.Exists(Path.Combine(Settings().GetValue("PDI_Directory"), Path.ChangeExtension(Path.GetFileName(pdiFile), ".zip"))) Then
+                    File.Delete(Path.Combine(Settings().GetValue("PDI_Directory"), Path.ChangeExtension(Path.GetFileName(pdiFile), ".zip")))
                 End If
                 SimpleLog.Instance.LogEvent("Converting XML PDI file to zipped CSV Import.")
                 Dim zipFileName As String = convertXMLToCSV(pdiFile)
                 SimpleLog.Instance.LogEvent("ZIP File Name: " & zipFileName)
-                SimpleLog.Instance.LogEvent("Copying: " & Path.Combine(Path.GetDirectoryName(pdiFile), zipFileName) & " To: " & Path.Combine(Settings().GetValue("PDI_Directory"), Path.GetFileName(pdiFile)))
-                ' File.Copy does not overwrite. A zip of the same name already in PDI_Directory
-                ' throws and produces the error file.
+                SimpleLog.Instance.LogEvent("Copying: " & Path.Combine(Path.GetDirectoryName(pdiFile), zipFileName) & " To: " & Path.Combine(Settings().GetValue("PDI_Directory"), zipFileName))
+                ' File.Copy does not overwrite, so a zip of the same name left in PDI_Directory by
+                ' an earlier attempt was deleted above.
                 File.Copy(Path.Combine(Path.GetDirectoryName(pdiFile), zipFileName), Path.Combine(Settings().GetValue("PDI_Directory"), zipFileName))
                 errorText = Now.ToShortDateString & " " & Now.ToShortTimeString & vbCrLf
                 errorText &= vbCrLf
@@ -275,14 +276,16 @@ Public Class PDITool
         Next
 
         SimpleLog.Instance.LogEvent("Zipping import file folder.")
-        ' CreateFromDirectory throws if the zip file already exists.
+        ' CreateFromDirectory throws if the zip file already exists, so one left by a failed
+        ' submission is removed first.
+        If File.Exists(Path.Combine(Path.GetDirectoryName(fileName), outputFileName)) Then File.Delete(Path.Combine(Path.GetDirectoryName(fileName), outputFileName))
         ZipFile.CreateFromDirectory(dir, Path.Combine(Path.GetDirectoryName(fileName), outputFileName), CompressionLevel.Fastest, False)
 
         Return outputFileName
     End Function
 
     ''' <summary>
-    ''' Write errors are only logged. The caller goes on to zip whatever was written.
+    ''' Write errors are logged and rethrown, so a partial CSV is never zipped and submitted.
     ''' </summary>
     Private Shared Sub writeToFile(fileData As String, outputFilePath As String)
         Dim fileGUI As String = Guid.NewGuid.ToString
@@ -298,6 +301,7 @@ Public Class PDITool
                 writer.Write(fileData)
             Catch ex As Exception
                 SimpleLog.Instance.LogEvent("Error writing file " & ex.Message)
+                Throw
             End Try
         End Using
     End Sub
@@ -320,13 +324,13 @@ Public Class PDITool
 
     ''' <summary>
     ''' The batch folder name is the first 26 characters of the file name, upper-cased: the
-    ''' 14-character prefix plus 12 more. A name shorter than 26 characters makes Substring throw.
+    ''' 14-character prefix plus 12 more. A shorter name is taken whole.
     ''' An extract and its accounting file land together only if they share those 26 characters.
     ''' </summary>
     Private Shared Function MakeClaimsDirIfNecessary(pFile As String) As String
         Dim claimsRootDirectory As String = Settings.GetValue("ClaimsDirectory")
         Dim claimsLocalDirectory As String = Path.Combine(claimsRootDirectory,
-                                                          Path.GetFileName(pFile).Substring(0, "ADAP_clmxtrct_".Length + 12).ToUpper)
+                                                          Left(Path.GetFileName(pFile), "ADAP_clmxtrct_".Length + 12).ToUpper)
         If Not Directory.Exists(claimsRootDirectory) Then Directory.CreateDirectory(claimsRootDirectory)
         If Not Directory.Exists(claimsLocalDirectory) Then Directory.CreateDirectory(claimsLocalDirectory)
         Return claimsLocalDirectory
