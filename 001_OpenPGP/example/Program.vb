@@ -32,7 +32,7 @@ Module Program
 
         ' Sign, then verify; Verify writes the signed content to the working folder.
         OpenPGP.OpenPGP.Sign(plain, pair.PrivKeyAsB64, "b64-pass")
-        Directory.SetCurrentDirectory(Path.Combine(dir))
+        Directory.SetCurrentDirectory(dir)
         OpenPGP.OpenPGP.Verify(plain & ".pgp", pair.PubKeyAsBase64)
     End Sub
 End Module

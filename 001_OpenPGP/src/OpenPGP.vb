@@ -188,9 +188,9 @@ Public Class OpenPGP
         End Using
     End Sub
 
-    Public Shared Sub Verify(pInputFile As String, pPrivateBase64RSA As String)
+    Public Shared Sub Verify(pInputFile As String, pPublicBase64RSA As String)
         Dim fis As Stream = File.OpenRead(pInputFile)
-        VerifyFile(fis, B64ToStream(pPrivateBase64RSA))
+        VerifyFile(fis, B64ToStream(pPublicBase64RSA))
         fis.Close()
     End Sub
 
