@@ -15,7 +15,7 @@ Public Class CwApiSession
     ' -------------------------------------------------------------
     ' SessionToken is returned for all api calls that don't return an API
     ' document (XDoc). E.g. set_password, login, get_server_info, why...
-    Private mSessssion As String
+    Private mSessionToken As String
 
 
     ' -------------------------------------------------------------
@@ -55,10 +55,10 @@ Public Class CwApiSession
     ' --------------------------------------
     Public Property SessionToken() As String
         Get
-            Return mSessssion
+            Return mSessionToken
         End Get
         Set(ByVal Value As String)
-            mSessssion = Value
+            mSessionToken = Value
         End Set
     End Property
 
