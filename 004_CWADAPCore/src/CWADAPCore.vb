@@ -1,4 +1,3 @@
-Imports Cw6HttpClient.Cw6HttpClient
 Imports System.IO
 Imports System.IO.Path
 Imports System.Threading
@@ -227,8 +226,8 @@ Public Class CWADAPCore
 
         ' Checks that every configured column exists before the output file is created. The column
         ' list runs from EligFileCol01 up to the first empty setting, at most 99 entries.
-        Do Until 1 = 0
-            Dim index As [String] = field_index.ToString()
+        Do
+            Dim index As String = field_index.ToString()
             ' Pads to two digits, so 7 gives "EligFileCol07" and 12 gives "EligFileCol12".
             If field_index < 10 Then index = "0" + index
 
@@ -262,8 +261,8 @@ Public Class CWADAPCore
 
                 field_index = 1
                 Dim file_value As String
-                Do Until 1 = 0
-                    Dim index As [String] = field_index.ToString()
+                Do
+                    Dim index As String = field_index.ToString()
                     If field_index < 10 Then index = "0" + index
 
                     fld_name = Settings.GetValue("EligFileCol" & index)

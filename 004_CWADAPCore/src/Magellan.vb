@@ -90,10 +90,6 @@ Public Class MagellanClaimsFile
         sortedKeys.Sort()
         ' Any existing file at pPath is overwritten.
         Dim oSW As New System.IO.StreamWriter(pPath)
-        Try
-        Catch eX As Exception
-
-        End Try
         For Each key As String In sortedKeys
             oSW.WriteLine(oDict(key).AcctLine())
         Next
@@ -361,8 +357,7 @@ Public Class MagellanRow
     Public ReadOnly Property OTHER_PAYER_AMOUNT_RECOGNIZED As Double
         Get
             Try
-                Dim rv As Double = Double.Parse(mRow.Substring(196, 6) + "." + mRow.Substring(202, 2))
-                Return rv
+                Return Double.Parse(mRow.Substring(196, 6) + "." + mRow.Substring(202, 2))
             Catch eX As Exception
                 Return 0D
             End Try

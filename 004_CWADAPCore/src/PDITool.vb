@@ -288,8 +288,6 @@ Public Class PDITool
     ''' Write errors are logged and rethrown, so a partial CSV is never zipped and submitted.
     ''' </summary>
     Private Shared Sub writeToFile(fileData As String, outputFilePath As String)
-        Dim fileGUI As String = Guid.NewGuid.ToString
-
         ' clear the file if it exists
         Dim fs As FileStream
         fs = File.Create(outputFilePath)
@@ -416,12 +414,12 @@ Public Class PDITool
             Dim reader As MagellanClaimsFile = New MagellanClaimsFile(MakeDecryptedFileName(fileRoot))
             Dim clientList As List(Of String) = reader.UniqueClientIDs
             SimpleLog.Instance.LogEvent("Requesting client data.")
-            Dim demographicsForAllClients As Dictionary(Of String, Dictionary(Of String, ezJSON.JSONValue)) = _
+            Dim demographicsForAllClients As Dictionary(Of String, Dictionary(Of String, ezjson.JSONValue)) = _
                 ReportFetcher.Instance.GetClientData(clientList)
             SimpleLog.Instance.LogEvent("After Requesting client data.")
 
             dsPDI.Tables("exp_client").Columns("cln_gender").ColumnName = "cln_gender_cs_def_code"
-            Dim demog As Dictionary(Of String, ezJSON.JSONValue)
+            Dim demog As Dictionary(Of String, ezjson.JSONValue)
             For Each clientId As String In clientList
                 demog = demographicsForAllClients.Item(clientId)
                 Dim row As DataRow = dsPDI.Tables("exp_client").NewRow
