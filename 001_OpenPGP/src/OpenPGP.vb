@@ -469,24 +469,24 @@ Public Class OpenPGP
 
             Dim clear As Stream = pbe.GetDataStream(privateKey)
             Dim plainFact As New PgpObjectFactory(clear)
-            Dim [message] As PgpObject = plainFact.NextPgpObject()
+            Dim message As PgpObject = plainFact.NextPgpObject()
 
-            If TypeOf [message] Is PgpCompressedData Then
-                Dim cData As PgpCompressedData = DirectCast([message], PgpCompressedData)
+            If TypeOf message Is PgpCompressedData Then
+                Dim cData As PgpCompressedData = DirectCast(message, PgpCompressedData)
                 Dim pgpFact As New PgpObjectFactory(cData.GetDataStream())
 
-                [message] = pgpFact.NextPgpObject()
+                message = pgpFact.NextPgpObject()
             End If
 
-            If TypeOf [message] Is PgpLiteralData Then
-                Dim ld As PgpLiteralData = DirectCast([message], PgpLiteralData)
+            If TypeOf message Is PgpLiteralData Then
+                Dim ld As PgpLiteralData = DirectCast(message, PgpLiteralData)
 
                 Dim fOut As Stream = File.Create(defaultFileName)
                 Dim unc As Stream = ld.GetInputStream()
                 Streams.PipeAll(unc, fOut)
                 unc.Close()
                 fOut.Close()
-            ElseIf TypeOf [message] Is PgpOnePassSignatureList Then
+            ElseIf TypeOf message Is PgpOnePassSignatureList Then
                 Throw New PgpException("encrypted message contains a signed message - not literal data.")
             Else
                 Throw New PgpException("message is not a simple encrypted file - type unknown.")
