@@ -53,9 +53,6 @@ Public Class ADAPFixedWidthFooterRow
         End Get
         Set(value As Date)
             setDate(value, 12)
-
-            Dim s As New System.Diagnostics.StackTrace()
-
         End Set
     End Property
     'The record count of this file is calculated by adding the detail header record, detail record(s) 

@@ -37,7 +37,6 @@ Public Class ImportResponseFile
             ' The client list must be loaded before the loop because findClientPK reads mClients.
             ' If loading fails, the error is only logged and every row is reported as unmatched.
             loadClientList()
-            Dim bConsolidationActivity As Boolean = False
             debugIndicator = 2
 
             fileCreator.WriteEvent("Processing Response File...")
@@ -85,7 +84,7 @@ Public Class ImportResponseFile
 
         Dim row As Integer = 0
         For Each pk In mClients.Values
-            contentRows(row).DocumentControlNumber = pk.ToString.Replace("-", "").Substring(0, 15)
+            contentRows(row).DocumentControlNumber = pk.Replace("-", "").Substring(0, 15)
             row += 1
         Next
     End Sub
@@ -180,7 +179,7 @@ Public Class ImportResponseFile
             ' Dashes are removed and case is ignored before the prefix test, so a partial key like
             ' "6ab12d3ab595" matches a PK of "6AB12D3A-B595-...". The first client in dictionary
             ' order that matches wins.
-            If pk.ToString.Replace("-", "").ToUpper.StartsWith(partialPK.ToUpper) Then
+            If pk.Replace("-", "").ToUpper.StartsWith(partialPK.ToUpper) Then
                 Return pk
             End If
         Next
@@ -208,7 +207,7 @@ Public Class ImportResponseFile
 
             Using iFileReader = New Microsoft.VisualBasic.FileIO.TextFieldParser(repFileStream)
 
-                iFileReader.Delimiters = New [String]() {","}
+                iFileReader.Delimiters = New String() {","}
                 Dim columns As String()
                 'Skip the Header of the input file'
                 iFileReader.ReadFields()
@@ -218,7 +217,7 @@ Public Class ImportResponseFile
                     ' Column 1 is the client PK, following the select-field order in
                     ' makeBasicReportIfNecessary. It is the key too, so clients who share a
                     ' middle name (column 0) each keep their entry.
-                    mClients(columns(1).ToString) = columns(1).ToString
+                    mClients(columns(1)) = columns(1)
 
                 Loop
 

@@ -102,31 +102,31 @@ Public Class InputFileCreator : Inherits ScreenGrabForm
                         ' Dashes are stripped before parsing, so "123-45-6789" becomes 123456789
                         ' and is accepted. Any value that fails to parse is logged, the field
                         ' stays unset, and the row is still written.
-                        If Integer.TryParse(ssn.ToString().Replace("-", ""), out) Then
-                            SubscriberRecord.SSN = ssn.ToString().Replace("-", "")
+                        If Integer.TryParse(ssn.Replace("-", ""), out) Then
+                            SubscriberRecord.SSN = ssn.Replace("-", "")
                         Else
-                            WriteEvent("Malformed SSN found. Value was :" & ssn.ToString())
+                            WriteEvent("Malformed SSN found. Value was :" & ssn)
                         End If
                     End If
                     If lname IsNot DBNull.Value Then
                         ' Only the first 6 characters are kept, so "Abcdefgh" becomes "Abcdef".
-                        If lname.ToString().Length > 6 Then
-                            SubscriberRecord.Surname = lname.ToString().Substring(0, 6)
+                        If lname.Length > 6 Then
+                            SubscriberRecord.Surname = lname.Substring(0, 6)
                         Else
-                            SubscriberRecord.Surname = lname.ToString()
+                            SubscriberRecord.Surname = lname
                         End If
                     End If
                     ' An empty first name leaves the initial unset.
-                    If fname <> "" Then SubscriberRecord.FirstInitial = fname.ToString().Substring(0, 1)
+                    If fname <> "" Then SubscriberRecord.FirstInitial = fname.Substring(0, 1)
                     If dob IsNot DBNull.Value AndAlso dob <> "" Then
                         SubscriberRecord.DOB = dob
                     End If
                     ' The sex code is 1 for "Male", 2 for "Female" and 0 for anything else,
                     ' including blank. The comparison is case-sensitive.
                     Dim genderIndex As Integer = 0
-                    If gender.ToString() = "Male" Then
+                    If gender = "Male" Then
                         genderIndex = 1
-                    ElseIf gender.ToString() = "Female" Then
+                    ElseIf gender = "Female" Then
                         genderIndex = 2
                     End If
                     SubscriberRecord.SexCode = genderIndex.ToString()
@@ -138,13 +138,13 @@ Public Class InputFileCreator : Inherits ScreenGrabForm
                     End If
                     ' This repeats the SSN check, so the RxID gets the same dash-stripped digits
                     ' or stays unset.
-                    If ssn IsNot DBNull.Value AndAlso Integer.TryParse(ssn.ToString().Replace("-", ""), out) Then
-                        SubscriberRecord.RXID_Policy = ssn.ToString().Replace("-", "")
+                    If ssn IsNot DBNull.Value AndAlso Integer.TryParse(ssn.Replace("-", ""), out) Then
+                        SubscriberRecord.RXID_Policy = ssn.Replace("-", "")
                     Else
                         If ssn Is DBNull.Value Then
                             WriteEvent("Unable to set the RxID dbnull")
                         Else
-                            If Not Integer.TryParse(ssn.ToString(), out) Then
+                            If Not Integer.TryParse(ssn, out) Then
                                 WriteEvent("Unable to set the RxID could not parse: " & ssn)
                             End If
                         End If
